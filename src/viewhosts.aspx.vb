@@ -396,7 +396,7 @@ Public Class hosts_viewhosts
             Dim sValues As Array = Session("HostFilter").ToString.Split("¿")
 
             HostName.Text = sValues(0)
-            HostTypes.SelectedValue = sValues(1)
+            HostTypes.SelectedValue = HostTypes.FindItemByText(sValues(1)).Value
             ShowAllHosts.SelectedValue = sValues(4)
 
             Dim sbSQLDB As New StringBuilder
