@@ -9,8 +9,7 @@ Namespace Passwordstate
         End Sub
 
         Public Shared Function ReturnCSSStyling() As String
-            Return "<style>body{font-family:Arial,sans-serif;font-size:13px}a{color:#1a5fb4}.stLink_Disabled{color:#999;pointer-events:none}" &
-                   "table{border-collapse:collapse}th,td{border:1px solid #ccc;padding:3px 6px}ul{list-style:none;margin:0;padding:0}.disabled{color:#999}</style>"
+            Return "<style>body{font-family:Arial,sans-serif;font-size:13px}.stLink_Disabled,.disabled{color:#999;pointer-events:none}ul{list-style:none;padding:0}</style>"
         End Function
 
         ' Sends dt to the browser as a CSV download, without the columns named in excludedColumns; dates take dateFormat.

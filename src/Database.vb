@@ -7,9 +7,8 @@ Namespace Passwordstate
     Friend Module Database
         Friend Function Query(sql As String, ParamArray parameters() As Object) As DataTable
             Dim dt As New DataTable
-            Using command = CreateCommand(sql, parameters)
+            Using command = CreateCommand(sql, parameters), connection = command.Connection
                 Call New NpgsqlDataAdapter(command).Fill(dt)
-                command.Connection.Dispose()
             End Using
             Return dt
         End Function

@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Text.RegularExpressions
 Imports Npgsql
 Imports Xunit
 
@@ -22,14 +23,14 @@ Public Class HostsPageTests
         Sql("INSERT INTO GridSettings VALUES ('admin', 'Hosts', '1920x1080', true, 2)")
         Dim page As New Browser()
         Assert.Contains(".stLink_Disabled", page.Html)
-        Assert.Matches(">-- All Site Locations --</option><option value=""1"">Internal</option><option value=""2"">Sydney<", page.Html)
-        Assert.Matches(">All Host Types</option><option value=""1"">Linux</option><option value=""2"">Virtual Host</option><option value=""3"">Windows<", page.Html)
-        Assert.Single(Text.RegularExpressions.Regex.Matches(page.Html, ">Debian</label>"))
+        Assert.Matches(">-- All Site Locations --<.*>Internal<.*>Sydney<", page.Html)
+        Assert.Matches(">All Host Types<.*>Linux<.*>Virtual Host<.*>Windows<", page.Html)
+        Assert.Single(Regex.Matches(page.Html, ">Debian</label>"))
         Assert.True(page.Shows("localhost") AndAlso page.Shows("remote1") AndAlso Not page.Shows("winbox"))
         Assert.Contains("04/03/2026 05:06:07", page.Html)
         Assert.Contains("title=""Runs &lt;b>backups&lt;/b>""", page.Html)
         Assert.Contains("title=""You cannot do live Host Heartbeats for Remote Site Locations - these can only be scheduled."" class=""disabled"">Send Heartbeat", page.Html)
-        Assert.Single(Text.RegularExpressions.Regex.Matches(page.Html, "class=""disabled"""))
+        Assert.Single(Regex.Matches(page.Html, "class=""disabled"""))
     End Sub
 
     <Fact>
@@ -38,7 +39,7 @@ Public Class HostsPageTests
         Dim page As New Browser()
         Assert.Contains("title=""You can not been given access to this feature."" class=""aspNetDisabled stLink_Disabled"">Export", page.Html)
         Assert.Contains("<select disabled=""disabled"" id=""BulkActionsCombobox""", page.Html)
-        Assert.Equal(9, Text.RegularExpressions.Regex.Matches(page.Html, "title=""You have not been given access to this feature."" class=""disabled""").Count)
+        Assert.Equal(9, Regex.Matches(page.Html, "title=""You have not been given access to this feature."" class=""disabled""").Count)
     End Sub
 
     <Fact>

@@ -32,11 +32,6 @@ Public Class RadAjaxManager
         ScriptManager.RegisterStartupScript(Page, Page.GetType(), "alert:" & text, "alert(" & HttpUtility.JavaScriptStringEncode(text, True) & ");", True)
     End Sub
 
-    Protected Overrides Sub OnPreRender(e As EventArgs)
-        MyBase.OnPreRender(e)
-        Page.ClientScript.GetPostBackEventReference(Me, "") ' puts __doPostBack on the page for the browser's requests
-    End Sub
-
     Public Sub RaisePostBackEvent(eventArgument As String) Implements IPostBackEventHandler.RaisePostBackEvent
         RaiseEvent AjaxRequest(Me, New AjaxRequestEventArgs())
     End Sub
