@@ -1,7 +1,6 @@
 Imports System.Net
 Imports System.Net.Http
 Imports System.Text.RegularExpressions
-Imports System.Web
 
 ' Drives the served page as a browser does: one session, the form's fields posted back with the user's changes.
 Public Class Browser

@@ -1,7 +1,6 @@
 ' Stand-in for the sign-in (a service not rebuilt here): a session without a user gets the signed-in user's
 ' values from web.config's appSettings.
 Imports System.Configuration
-Imports System.Web
 
 Public Class SignInModule
     Implements IHttpModule

@@ -1,6 +1,5 @@
 ' Stand-in for Telerik UI for ASP.NET AJAX (no registry here serves it): the plain controls, on System.Web's own.
 ' A full postback stands in for each AJAX request.
-Imports System.Web
 
 Public Class RadScriptManager
     Inherits ScriptManager

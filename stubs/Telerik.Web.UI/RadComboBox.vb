@@ -1,7 +1,6 @@
 ' Stand-in for Telerik's RadComboBox: a select, or a list of check boxes, whose items, selection and ticks
 ' are kept in view state and take what the browser posts.
 Imports System.Collections.Specialized
-Imports System.Web
 
 Public Class RadComboBoxItem
     Public Property Text As String = ""

@@ -1,6 +1,5 @@
 ' Stand-in for Telerik's RadMenu: a list of links that post back; each item's Value, Enabled and ToolTip are
 ' kept in view state, and a click on an enabled item raises ItemClick.
-Imports System.Web
 
 Public Class RadMenuItem
     Public Property Text As String = ""
