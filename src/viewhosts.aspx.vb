@@ -274,6 +274,8 @@ Public Class hosts_viewhosts
     End Sub
 
     Protected Sub RadMenu1_ItemClick(sender As Object, e As Telerik.Web.UI.RadMenuEventArgs)
+        If Session("HostPermissions") = False Or Session("ImpersonatingUser") = "True" Then Exit Sub
+
         Dim sSelectedValue As String = e.Item.Value.ToString
         Dim sValues As Array = sSelectedValue.Split("¿")
 
@@ -605,6 +607,8 @@ Public Class hosts_viewhosts
     End Sub
 
     Protected Sub BulkActionsCombobox_SelectedIndexChanged(ByVal sender As Object, ByVal e As Telerik.Web.UI.RadComboBoxSelectedIndexChangedEventArgs) Handles BulkActionsCombobox.SelectedIndexChanged
+        If Session("HostPermissions") = False Or Session("ImpersonatingUser") = "True" Then Exit Sub
+
         Dim bInUse As Boolean = False
 
         If BulkActionsCombobox.SelectedValue = "Toggle Managed Status" Then

@@ -117,6 +117,13 @@ Public Class HostsPageTests
         page.ClickMenu("winbox", "Delete")
         Assert.Contains("OpenHostPasswordRecordsScreen();", page.Html)
         Assert.Equal(2L, Sql("SELECT COUNT(*) FROM Hosts"))
+        Dim html = page.Html, fields = page.Fields.ToList()
+        Sql("DELETE FROM FeaturePermissions")
+        page.Open()
+        page.Html = html
+        page.Fields = fields
+        page.ClickMenu("remote1", "Delete")
+        Assert.Equal(2L, Sql("SELECT COUNT(*) FROM Hosts"))
     End Sub
 
     <Fact>
@@ -135,6 +142,15 @@ Public Class HostsPageTests
         Assert.Equal("remote1,winbox", Sql("SELECT string_agg(HostName, ',' ORDER BY HostName) FROM Hosts"))
         page.Choose("BulkActionsCombobox", "Delete")
         Assert.Contains("You have not selected any Hosts to delete.", page.PostBack("BulkActionsCombobox").Html)
+        Dim html = page.Html, fields = page.Fields.ToList()
+        Sql("DELETE FROM FeaturePermissions")
+        page.Open()
+        page.Html = html
+        page.Fields = fields
+        page.TickRow("remote1")
+        page.Choose("BulkActionsCombobox", "Delete")
+        page.PostBack("BulkActionsCombobox")
+        Assert.Equal(2L, Sql("SELECT COUNT(*) FROM Hosts"))
     End Sub
 
     <Fact>
