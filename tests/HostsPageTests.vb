@@ -117,11 +117,7 @@ Public Class HostsPageTests
         page.ClickMenu("winbox", "Delete")
         Assert.Contains("OpenHostPasswordRecordsScreen();", page.Html)
         Assert.Equal(2L, Sql("SELECT COUNT(*) FROM Hosts"))
-        Dim html = page.Html, fields = page.Fields.ToList()
-        Sql("DELETE FROM FeaturePermissions")
-        page.Open()
-        page.Html = html
-        page.Fields = fields
+        RevokePermissionsInAnotherTab(page)
         page.ClickMenu("remote1", "Delete")
         Assert.Equal(2L, Sql("SELECT COUNT(*) FROM Hosts"))
     End Sub
@@ -142,11 +138,7 @@ Public Class HostsPageTests
         Assert.Equal("remote1,winbox", Sql("SELECT string_agg(HostName, ',' ORDER BY HostName) FROM Hosts"))
         page.Choose("BulkActionsCombobox", "Delete")
         Assert.Contains("You have not selected any Hosts to delete.", page.PostBack("BulkActionsCombobox").Html)
-        Dim html = page.Html, fields = page.Fields.ToList()
-        Sql("DELETE FROM FeaturePermissions")
-        page.Open()
-        page.Html = html
-        page.Fields = fields
+        RevokePermissionsInAnotherTab(page)
         page.TickRow("remote1")
         page.Choose("BulkActionsCombobox", "Delete")
         page.PostBack("BulkActionsCombobox")
@@ -213,6 +205,15 @@ Public Class HostsPageTests
             Return command.ExecuteScalar()
         End Using
     End Function
+
+    ' Takes the user's host permissions away and opens the page in another tab of the same session; page stays as it was.
+    Private Shared Sub RevokePermissionsInAnotherTab(page As Browser)
+        Dim html = page.Html, fields = page.Fields.ToList()
+        Sql("DELETE FROM FeaturePermissions")
+        page.Open()
+        page.Html = html
+        page.Fields = fields
+    End Sub
 
     Private Shared Function HostID(hostName As String) As Integer
         Return Sql("SELECT HostID FROM Hosts WHERE HostName = @HostName", "HostName", hostName)
