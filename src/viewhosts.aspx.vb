@@ -51,24 +51,21 @@ Public Class hosts_viewhosts
             If Session("HostPermissions") = False Then
                 GridActionsComboBox.Enabled = False
                 BulkActionsCombobox.Enabled = False
-                If True Then
-                    AddButton.ToolTip = "You can not been given access to this feature."
-                    AddButton.Enabled = False
-                    AddButton.OnClientClick = Nothing
-                    AddButton.CssClass = "stLink_Disabled"
-                End If
-                If True Then
-                    ImportButton.ToolTip = "You can not been given access to this feature."
-                    ImportButton.Enabled = False
-                    ImportButton.OnClientClick = Nothing
-                    ImportButton.CssClass = "stLink_Disabled"
-                End If
-                If True Then
-                    ExportButton.ToolTip = "You can not been given access to this feature."
-                    ExportButton.Enabled = False
-                    ExportButton.OnClientClick = Nothing
-                    ExportButton.CssClass = "stLink_Disabled"
-                End If
+
+                AddButton.ToolTip = "You can not been given access to this feature."
+                AddButton.Enabled = False
+                AddButton.OnClientClick = Nothing
+                AddButton.CssClass = "stLink_Disabled"
+
+                ImportButton.ToolTip = "You can not been given access to this feature."
+                ImportButton.Enabled = False
+                ImportButton.OnClientClick = Nothing
+                ImportButton.CssClass = "stLink_Disabled"
+
+                ExportButton.ToolTip = "You can not been given access to this feature."
+                ExportButton.Enabled = False
+                ExportButton.OnClientClick = Nothing
+                ExportButton.CssClass = "stLink_Disabled"
             End If
 
             If Session("ImpersonatingUser") = "True" Then
