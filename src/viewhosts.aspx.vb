@@ -184,10 +184,8 @@ Public Class hosts_viewhosts
     End Sub
 
     Sub QueryHostTypes()
-        Dim sXmlFileName As String = ""
         Dim iCount As Integer = 0
         Dim dt As New DataTable
-        Dim sTypeName As String = ""
         Dim sHostTypes(0) As String
         sHostTypes(0) = ""
         dt = HostType.QueryHostTypes(sHostTypes)
@@ -215,11 +213,8 @@ Public Class hosts_viewhosts
     End Sub
 
     Sub QueryOperatingSystems(ByVal HostTypeID As String)
-        Dim sXmlFileName As String = ""
-        Dim iCount As Integer = 0
         Dim dt As New DataTable
         Dim sTypeName As String = ""
-        Dim sNodeName As String = ""
         Dim iCounter As Integer = 0
 
         OperatingSystems.Items.Clear()
