@@ -165,7 +165,7 @@ Public Class hosts_viewhosts
             Next
         End If
 
-        Dim sHostFilter As String = HostName.Text & "¿" & HostTypes.SelectedItem.Text.ToString & "¿" & sb.ToString & "¿" & sb2.ToString & "¿" & ShowAllHosts.SelectedValue.ToString
+        Dim sHostFilter As String = HostName.Text & "¿" & HostTypes.SelectedItem.Text & "¿" & sb.ToString & "¿" & sb2.ToString & "¿" & ShowAllHosts.SelectedValue
         Session("HostFilter") = sHostFilter
         Session("HostName") = HostName.Text
 
@@ -191,7 +191,7 @@ Public Class hosts_viewhosts
         dt = HostType.QueryHostTypes(sHostTypes)
 
         If dt.Rows.Count = 0 Then
-            Session("FunctionCall") = "Page = " & Page.Request.Url.AbsolutePath & ", Method = " & System.Reflection.MethodBase.GetCurrentMethod.Name.ToString()
+            Session("FunctionCall") = "Page = " & Page.Request.Url.AbsolutePath & ", Method = " & System.Reflection.MethodBase.GetCurrentMethod.Name
             Response.Redirect("/error/recordnotfound.aspx", False)
         Else
             For Each row As DataRow In dt.Rows
@@ -222,7 +222,7 @@ Public Class hosts_viewhosts
         dt = Passwordstate.OperatingSystem.QueryOperatingSystems(HostTypeID, "")
 
         If dt.Rows.Count = 0 Then
-            Session("FunctionCall") = "Page = " & Page.Request.Url.AbsolutePath & ", Method = " & System.Reflection.MethodBase.GetCurrentMethod.Name.ToString()
+            Session("FunctionCall") = "Page = " & Page.Request.Url.AbsolutePath & ", Method = " & System.Reflection.MethodBase.GetCurrentMethod.Name
             Response.Redirect("/error/recordnotfound.aspx", False)
         Else
             For Each row As DataRow In dt.Rows
@@ -241,7 +241,7 @@ Public Class hosts_viewhosts
     End Sub
 
     Protected Sub GridActionsComboBox_SelectedIndexChanged(ByVal sender As Object, ByVal e As Telerik.Web.UI.RadComboBoxSelectedIndexChangedEventArgs) Handles GridActionsComboBox.SelectedIndexChanged
-        Dim sAction As String = GridActionsComboBox.SelectedValue.ToString
+        Dim sAction As String = GridActionsComboBox.SelectedValue
 
         If sAction = "0" Then
             RadGrid1.AllowPaging = False
@@ -262,13 +262,13 @@ Public Class hosts_viewhosts
         GridActionsComboBox.SelectedValue = "Grid Layout Actions..."
 
         Dim sScript As String = "displayPopupMessage('Grid Settings Successfully Saved.');"
-        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "runJavaScript", sScript.ToString, True)
+        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "runJavaScript", sScript, True)
     End Sub
 
     Protected Sub RadMenu1_ItemClick(sender As Object, e As Telerik.Web.UI.RadMenuEventArgs)
         If Session("HostPermissions") = False Or Session("ImpersonatingUser") = "True" Then Exit Sub
 
-        Dim sSelectedValue As String = e.Item.Value.ToString
+        Dim sSelectedValue As String = e.Item.Value
         Dim sValues As Array = sSelectedValue.Split("¿")
 
         Dim sb As New StringBuilder
@@ -298,7 +298,7 @@ Public Class hosts_viewhosts
                 UpdateGridSearchData()
 
                 Dim sScript As String = "HeartbeatFinished();"
-                ScriptManager.RegisterStartupScript(Page, Page.GetType(), "MyJavaScript", sScript.ToString, True)
+                ScriptManager.RegisterStartupScript(Page, Page.GetType(), "MyJavaScript", sScript, True)
 
             Case "Toggle Managed Status"
                 Host.ToggleManagedStatusForHost(sValues(0), sValues(1), sValues(2))
@@ -312,13 +312,13 @@ Public Class hosts_viewhosts
                     Session("HostName") = sValues(1)
 
                     Dim sScript As String = "OpenHostPasswordRecordsScreen();"
-                    ScriptManager.RegisterStartupScript(Page, Page.GetType(), "MyJavaScript", sScript.ToString, True)
+                    ScriptManager.RegisterStartupScript(Page, Page.GetType(), "MyJavaScript", sScript, True)
                 Else
                     Host.DeleteHost(sValues(0), sValues(1))
                     UpdateGridSearchData()
 
                     Dim sScript As String = "HostDeleted();"
-                    ScriptManager.RegisterStartupScript(Page, Page.GetType(), "MyJavaScript", sScript.ToString, True)
+                    ScriptManager.RegisterStartupScript(Page, Page.GetType(), "MyJavaScript", sScript, True)
                 End If
 
         End Select
@@ -511,7 +511,7 @@ Public Class hosts_viewhosts
             Next
         End If
 
-        Dim sHostFilter As String = HostName.Text & "¿" & HostTypes.SelectedItem.Text.ToString & "¿" & sb.ToString & "¿" & sb2.ToString & "¿" & ShowAllHosts.SelectedValue.ToString
+        Dim sHostFilter As String = HostName.Text & "¿" & HostTypes.SelectedItem.Text & "¿" & sb.ToString & "¿" & sb2.ToString & "¿" & ShowAllHosts.SelectedValue
         Session("HostFilter") = sHostFilter
         Session("HostName") = HostName.Text
     End Sub
