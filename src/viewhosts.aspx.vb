@@ -440,23 +440,9 @@ Public Class hosts_viewhosts
                 RadGrid1.DataSource = Host.QueryHosts("", HostName.Text, HostTypes.SelectedItem.Text, "", sbSQLDB.ToString, ShowAllHosts.SelectedValue, Sites.SelectedValue)
             End If
         Else 'HostFilter is empty
-            Dim sbSQLDB As New StringBuilder
-            Dim xDB As Integer = 1
-            Dim itemsDB As IList(Of RadComboBoxItem) = OperatingSystems.CheckedItems
-            If itemsDB.Count <> 0 Then
-                For Each itemDB As RadComboBoxItem In itemsDB
-                    If xDB <> itemsDB.Count Then
-                        sbSQLDB.Append(itemDB.Text & ",")
-                    Else
-                        sbSQLDB.Append(itemDB.Text)
-                    End If
-                    xDB += 1
-                Next
-            End If
-
             Dim sb As New StringBuilder
             Dim i As Integer = 1
-            Dim items As IList(Of RadComboBoxItem) = DatabaseServerType.CheckedItems
+            Dim items As IList(Of RadComboBoxItem) = OperatingSystems.CheckedItems
             If items.Count <> 0 Then
                 For Each item As RadComboBoxItem In items
                     If i <> items.Count Then
@@ -467,7 +453,21 @@ Public Class hosts_viewhosts
                     i += 1
                 Next
             End If
-            RadGrid1.DataSource = Host.QueryHosts("", HostName.Text, HostTypes.SelectedItem.Text, sbSQLDB.ToString, sb.ToString, ShowAllHosts.SelectedValue, Sites.SelectedValue)
+
+            Dim sbSQLDB As New StringBuilder
+            Dim xDB As Integer = 1
+            Dim itemsDB As IList(Of RadComboBoxItem) = DatabaseServerType.CheckedItems
+            If itemsDB.Count <> 0 Then
+                For Each itemDB As RadComboBoxItem In itemsDB
+                    If xDB <> itemsDB.Count Then
+                        sbSQLDB.Append(itemDB.Text & ",")
+                    Else
+                        sbSQLDB.Append(itemDB.Text)
+                    End If
+                    xDB += 1
+                Next
+            End If
+            RadGrid1.DataSource = Host.QueryHosts("", HostName.Text, HostTypes.SelectedItem.Text, sb.ToString, sbSQLDB.ToString, ShowAllHosts.SelectedValue, Sites.SelectedValue)
         End If
 
         Dim mainBoundField As Telerik.Web.UI.GridBoundColumn = DirectCast(RadGrid1.Columns.FindByUniqueName("HeartbeatSuccess"), Telerik.Web.UI.GridBoundColumn)
